@@ -1090,7 +1090,7 @@ Public Class ES_Service
         Do Until vnCharacterPosition = 0
 
             vnCharacterPosition = InStr(vnCharacterPosition, _
-                vstrStringWithNulls, vbNullChar)
+                vstrModifiedString, vbNullChar)
 
             If vnCharacterPosition > 0 Then
                 vstrModifiedString = Left$(vstrModifiedString, _
