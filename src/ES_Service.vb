@@ -263,6 +263,7 @@ Public Class ES_Service
             End If
         Catch ex As System.Exception
             AddLine("Error in TimerCallback: " & ex.Message, 3)
+            ScheduleService()
         End Try
     End Sub
 
@@ -878,6 +879,9 @@ Public Class ES_Service
                 ' Close handle of the process token.
                 'Only close the handle if it wasn't null because we will be checking for: NULL in the structure.
                 If token <> IntPtr.Zero Then WindowsAPI.CloseHandle(token)
+                ' Close the process and thread handles that CreateProcessAsUser returned.
+                If pi.hProcess <> IntPtr.Zero Then WindowsAPI.CloseHandle(pi.hProcess)
+                If pi.hThread <> IntPtr.Zero Then WindowsAPI.CloseHandle(pi.hThread)
 
             Else
                 AddLine("User Token not found", 2)
@@ -1071,7 +1075,7 @@ Public Class ES_Service
             loCryptoStream.Close()
 
         Catch Exc As Exception
-
+            Throw
         End Try
         Return Convert.ToBase64String(vbytEncryptedTextBytes)
 

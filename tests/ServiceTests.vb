@@ -114,6 +114,17 @@ Public Class ServiceTests
     End Sub
 
     <Test>
+    Public Sub TickWithUnreadableNextCheckStillReschedules()
+        mService.Start()
+        Registry.LocalMachine.OpenSubKey(ServiceKey, True).SetValue("NextCheck", "not a date")
+
+        Dim vsLog As String = Tick()
+
+        StringAssert.Contains("[Error in TimerCallback: ", vsLog)
+        StringAssert.Contains("[Timer Set]", vsLog)
+    End Sub
+
+    <Test>
     Public Sub TickAfterNextCheckLaunchesUtilityAndReschedules()
         mService.Start()
         Registry.LocalMachine.OpenSubKey(ServiceKey, True).SetValue("NextCheck", Now.AddHours(-1))
