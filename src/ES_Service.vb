@@ -318,7 +318,7 @@ Public Class ES_Service
     Private Sub RunChecks()
         ' SecurityProtocol is process-wide and is set before the first web service call of the
         ' run.
-        System.Net.ServicePointManager.SecurityProtocol = 3072 'Security primitive for TLS1.2
+        System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
 
         ' Cleared at the start of each run, so at most one popup is launched per run however many
         ' products ask for it.
